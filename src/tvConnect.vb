@@ -115,7 +115,7 @@ Public Class tvConnect
         Try
             For IntLen = 1 To Len(mDate)
                 If Mid(Trim(mDate), IntLen, 1) = "1" Then
-                    strEnc_Date = strEnc_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) - 5)
+                    strEnc_Date = strEnc_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) - 13)
                 Else
                     strEnc_Date = strEnc_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) - 10)
                 End If
@@ -132,8 +132,8 @@ Public Class tvConnect
         Dim strDec_Date As String = ""
         Try
             For IntLen = 1 To Len(mDate)
-                If Mid(Trim(mDate), IntLen, 1) = "," Then
-                    strDec_Date = strDec_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) + 5)
+                If Mid(Trim(mDate), IntLen, 1) = "$" Then
+                    strDec_Date = strDec_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) + 13)
                 Else
                     strDec_Date = strDec_Date + ChrW(Asc(Mid(Trim(mDate), IntLen, 1)) + 10)
                 End If
@@ -167,7 +167,7 @@ Public Class tvConnect
             reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE", True)
             reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\AppSecurity", True)
             Dim mstrSystem_Used As String = CType(reg.GetValue("System_Used"), String)
-            If mstrSystem_Used = "" Or mstrSystem_Used.Length <> "22" Then
+            If mstrSystem_Used = "" OrElse mstrSystem_Used.Length <> "22" Then
                 Return "You have change some module,you are un-authorised to use the application."
             End If
             Dim strdate As String = Format(Today, "dd/MM/yyyy") & ";" & Format(TimeOfDay, "hh:mm:ss tt")
